@@ -219,3 +219,20 @@ Interface IRemoteQDInstrumentCallback
     Sub Dummy()
 
 End Interface
+
+
+''' <summary>
+''' The fault contract of ReadSDO: it carries the message of the CANException that the CAN bus
+''' raised.
+''' </summary>
+<DataContract(Namespace:="http://PelroZo.QDInstrumentServer")> _
+Public Class CANFault
+
+    <DataMember()> _
+    Public Message As String
+
+    Public Sub New(ByVal messageValue As String)
+        Message = messageValue
+    End Sub
+
+End Class

@@ -219,6 +219,14 @@ Public Module LocalQDInstrumentClasses
             Return ret
         End Function
 
+        Public Shadows Function GetTimeStamp() As Double
+            Return CDbl(CallByName(MultiVu, "GetTimeStamp", CallType.Method))
+        End Function
+
+        Public Function DisplayGraph(ByVal OptionHandle As Integer, ByVal DataFilePath As String) As Integer
+            Return CInt(CallByName(MultiVu, "DisplayGraph", CallType.Method, OptionHandle, DataFilePath))
+        End Function
+
         Protected Function SequenceMeasure(ByVal cmd As String) As Integer
             Return CInt(CallByName(MultiVu, "SequenceMeasure", CallType.Method, cmd))
         End Function

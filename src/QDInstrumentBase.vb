@@ -60,6 +60,7 @@ Public MustInherit Class QDInstrumentBase
 	Public Enum FieldMode
 		Persistent
 		Driven
+		Unused
 	End Enum
 
 
@@ -131,6 +132,7 @@ Public MustInherit Class QDInstrumentBase
         DynaCool = 2
         SVSM = 3
         OptiCool = 4
+        MPMS = 5
 	End Enum
 
 

@@ -1,4 +1,4 @@
-Imports PelroZo.QDInstrument.QDInstrumentBase
+Imports PelroZo.QDInstrumentServer.QDInstrumentBase
 Imports System.ServiceModel
 Imports PelroZo.QDInstrumentServer.LocalQDInstrumentClasses
 Imports System.ServiceModel.Channels
