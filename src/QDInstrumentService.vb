@@ -136,7 +136,7 @@ Friend Class QDInstrumentService : Implements IRemoteQDInstrument
         ' two disconnect events.
         AddHandler opContext.Channel.Closed, AddressOf ClientClosed
         AddHandler opContext.Channel.Faulted, AddressOf ClientFaulted
-        RaiseEvent ClientConnected(Me, New ClientEventArgs(endpoint.Address, currentClient))
+        RaiseEvent ClientConnected(Me, New ClientEventArgs(If(endpoint Is Nothing, "", endpoint.Address), currentClient))
 
         Return 0
 

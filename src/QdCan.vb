@@ -727,6 +727,7 @@ Friend Class QdCan
         End Function
 
         Public Overrides Function ReadSDO(ByVal nodeID As Long, ByVal sdIndex As Long, ByVal sdSubIndex As Long, ByVal valType As TCanType) As Object
+            AddNode(nodeID)
             Select Case valType
                 Case TCanType.S8, _
                      TCanType.U8, _
