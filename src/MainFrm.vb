@@ -161,7 +161,7 @@ Friend Class MainFrm
     Private Sub RemoveClient(ByVal ipAddress As String, ByRef remoteMachine As IRemoteQDInstrumentCallback, ByVal connectTime As String)
         For Each dr As Data.DataRow In clients.Rows
             Try
-                If Not remoteMachine.Equals(dr(ID_COLUMN)) Then
+                If remoteMachine IsNot dr(ID_COLUMN) Then
                 Else
                     dr.Delete()
                     Exit For

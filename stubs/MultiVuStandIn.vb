@@ -218,9 +218,13 @@ Public Class StandInPPMS
     End Function
 
     ''' <summary>Answers "channel,fast,item,time" for the items kept in module 0.</summary>
+    Public LastMask, LastModule As Integer
+
     Public Function GetPpmsData(ByVal Mask As Integer, ByRef Data As Object, ByVal Fast As Integer, ByVal ModuleNumber As Integer, ByVal Reserved As Integer) As Integer
         Dim item As Double
         Data = ""
+        LastMask = Mask
+        LastModule = ModuleNumber
         If ModuleNumber <> 0 Then Return 1
         Select Case Mask
             Case TEMPERATURE_BIT
@@ -346,7 +350,10 @@ End Class
 Public Class StandInMPMS
     Inherits StandInMultiVu
 
+    Public MPMSFieldMode As Integer
+
     Public Overloads Function SetField(ByVal Field As Double, ByVal Mode As Integer, ByVal Wait As Integer) As Boolean
+        MPMSFieldMode = Mode
         Return SetField(Field, FieldRate, FieldApproachMode, FieldMode.Persistent) = 0
     End Function
 

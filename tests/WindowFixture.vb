@@ -38,8 +38,14 @@ Public Class WindowFixture
     End Sub
 
     ''' <summary>Starts an action that opens a modal window, without waiting for it.</summary>
-    Friend Sub Start(ByVal a As Action)
-        Form.BeginInvoke(a)
+    Friend Function Start(ByVal a As Action) As IAsyncResult
+        Return Form.BeginInvoke(a)
+    End Function
+
+    ''' <summary>Waits until an action begun by Start has returned.</summary>
+    Friend Sub Finish(ByVal started As IAsyncResult)
+        Assert.True(started.AsyncWaitHandle.WaitOne(30000), "the action did not return")
+        Form.EndInvoke(started)
     End Sub
 
     ''' <summary>Waits until the UI thread sees the condition hold.</summary>

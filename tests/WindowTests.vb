@@ -22,18 +22,15 @@ Public Class WindowTests
     End Function
 
     ''' <summary>Options > Select Port... with the given text, answered by OK or Cancel.</summary>
-    Friend Shared Sub ChoosePort(ByVal Ui As WindowFixture, ByVal text As String, ByVal ok As Boolean)
-        Ui.Start(Sub() Ui.Form.SelectPortToolStripMenuItem.PerformClick())
+    Friend Shared Function ChoosePort(ByVal Ui As WindowFixture, ByVal text As String, ByVal ok As Boolean) As IAsyncResult
+        Dim menu As IAsyncResult = Ui.Start(Sub() Ui.Form.SelectPortToolStripMenuItem.PerformClick())
         Ui.WaitUntil(Function() WindowFixture.Forms.SelectPortFrm.Visible, "Select Port dialog")
         Assert.Equal(CStr(Ui.Form.PortNumber), Ui.OnUi(Function() WindowFixture.Forms.SelectPortFrm.tbPortNumber.Text))
         Ui.OnUi(Sub() WindowFixture.Forms.SelectPortFrm.tbPortNumber.Text = text)
         Dim button As Button = Ui.OnUi(Function() If(ok, WindowFixture.Forms.SelectPortFrm.btnOK, WindowFixture.Forms.SelectPortFrm.btnCancel))
         Ui.Start(Sub() button.PerformClick())
-    End Sub
-
-    Friend Shared Sub WaitForPortDialogClosed(ByVal Ui As WindowFixture)
-        Ui.WaitUntil(Function() Not WindowFixture.Forms.SelectPortFrm.Visible, "Select Port dialog closed")
-    End Sub
+        Return menu
+    End Function
 
     <Fact>
     Public Sub StartOpensTheWindowAndListensOnTheDefaultPort()
@@ -49,26 +46,24 @@ Public Class WindowTests
         Dim newPort As Integer = oldPort + 7
 
         For Each bad As String In {"abc", "70000"}
-            ChoosePort(Ui, bad, True)
+            Dim menu As IAsyncResult = ChoosePort(Ui, bad, True)
             Assert.Equal("BRIRIREX Instrument Server: Please enter a valid port number (0-65535).", Ui.DismissMessageBox())
-            WaitForPortDialogClosed(Ui)
+            Ui.Finish(menu)
             Assert.Equal(oldPort, CInt(Ui.Form.PortNumber))
         Next
-        ChoosePort(Ui, CStr(newPort), False)
-        WaitForPortDialogClosed(Ui)
+        Ui.Finish(ChoosePort(Ui, CStr(newPort), False))
         Assert.Equal(oldPort, CInt(Ui.Form.PortNumber))
         Assert.True(Listening(oldPort), "old port before the change")
 
-        ChoosePort(Ui, CStr(newPort), True)
-        WaitForPortDialogClosed(Ui)
+        Ui.Finish(ChoosePort(Ui, CStr(newPort), True))
         Assert.Equal(newPort, CInt(Ui.Form.PortNumber))
-        Ui.WaitUntil(Function() Listening(newPort), "server on the new port")
+        Assert.True(Listening(newPort), "new port")
         Assert.False(Listening(oldPort), "old port")
     End Sub
 
     <Fact>
     Public Sub AboutShowsTheAssemblyAndItsDetails()
-        Ui.Start(Sub() Ui.Form.AboutToolStripMenuItem.PerformClick())
+        Dim menu As IAsyncResult = Ui.Start(Sub() Ui.Form.AboutToolStripMenuItem.PerformClick())
         Dim about As AboutBox = Nothing
         Ui.WaitUntil(Function()
                          about = Application.OpenForms.OfType(Of AboutBox)().FirstOrDefault()
@@ -81,7 +76,8 @@ Public Class WindowTests
         Ui.OnUi(Sub() about.btnDetails.PerformClick())
         Assert.Contains("PelroZo.QDInstrumentServer    1.0.0.0", Ui.OnUi(Function() about.TextBoxDescription.Text))
         Ui.OnUi(Sub() about.OKButton.PerformClick())
-        Ui.WaitUntil(Function() Not about.Visible, "About box closed")
+        Ui.Finish(menu)
+        Assert.False(Ui.OnUi(Function() about.Visible))
     End Sub
 
 End Class
