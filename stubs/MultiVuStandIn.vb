@@ -291,11 +291,7 @@ Public Class StandInOptiCool
         FieldX = X
         FieldY = Y
         FieldZ = Z
-        Field = Z
-        FieldRate = Rate
-        FieldApproachMode = Approach
-        FieldModeSet = Mode
-        Return 0
+        Return SetField(Z, Rate, Approach, Mode)
     End Function
 
     Public Function SetFieldSpherical(ByVal Magnitude As Double, ByVal Theta As Double, ByVal Phi As Double, ByVal Rate As Double, ByVal Approach As FieldApproach, ByVal Mode As FieldMode) As Integer
