@@ -77,8 +77,9 @@ Friend Class MainFrm
         Try
             selfHost.AddServiceEndpoint(GetType(IRemoteQDInstrument), New NetTcpBinding(SecurityMode.None), "QDInstrumentService")
             selfHost.Open()
-        Catch ex As CommunicationException
+        Catch ex As Exception When TypeOf ex Is CommunicationException OrElse TypeOf ex Is Net.Sockets.SocketException
             selfHost.Abort()
+            tbMultiVUDesc.Text = "Server could not listen on port " & PortNumber & ": " & ex.Message
         End Try
     End Sub
 
@@ -108,6 +109,7 @@ Friend Class MainFrm
         Dim about As New AboutBox
         about.AppDetailsButton = True
         about.ShowDialog(Me)
+        about.Dispose()
     End Sub
 
     Private Sub SelectPortToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SelectPortToolStripMenuItem.Click

@@ -55,6 +55,12 @@ Public Class WindowTests
         Assert.Equal(oldPort, CInt(Ui.Form.PortNumber))
         Assert.True(Listening(oldPort), "old port before the change")
 
+        Dim taken As New TcpListener(Net.IPAddress.Any, oldPort + 3)
+        taken.Start()
+        Ui.Finish(ChoosePort(Ui, CStr(oldPort + 3), True))
+        Assert.StartsWith("Server could not listen on port " & (oldPort + 3) & ":", Ui.OnUi(Function() Ui.Form.MultiVuDescription))
+        taken.Stop()
+
         Ui.Finish(ChoosePort(Ui, CStr(newPort), True))
         Assert.Equal(newPort, CInt(Ui.Form.PortNumber))
         Assert.True(Listening(newPort), "new port")
