@@ -269,10 +269,12 @@ Friend Class QdCan
         ' BitConverter follows host byte order, which is little-endian on x86 and x64 Windows.
         ' Reversing the first dataLen bytes therefore decodes big-endian data. For example,
         ' {&H12, &H34} as S16 gives 13330 without swapping and 4660 with it. When dataLen is
-        ' 0, the whole remaining array is reversed.
+        ' 0, the whole remaining array is reversed. A copy is reversed, never the caller's array.
         If (swapByteOrder) Then
             If (dataLen > 0) And (sdoData.Length > dataLen) Then
                 sdoData = sdoData.Take(dataLen).ToArray()
+            Else
+                sdoData = CType(sdoData.Clone(), Byte())
             End If
 
             Array.Reverse(sdoData)
@@ -378,7 +380,7 @@ Friend Class QdCan
 
             Case TCanType.U32
                 Dim val As UInt32
-                val = CInt(data)
+                val = CUInt(data)
                 Return BitConverter.GetBytes(val)
 
             Case TCanType.S32
@@ -388,12 +390,12 @@ Friend Class QdCan
 
             Case TCanType.U64
                 Dim val As UInt64
-                val = CInt(data)
+                val = CULng(data)
                 Return BitConverter.GetBytes(val)
 
             Case TCanType.S64
                 Dim val As Int64
-                val = CInt(data)
+                val = CLng(data)
                 Return BitConverter.GetBytes(val)
 
             Case TCanType.F32
@@ -643,8 +645,8 @@ Friend Class QdCan
         ' available in sdoData than required then it will be resized/truncated automatically
         ' by ByteArrayToData
 
-        If LengthOfCANType(valType) = 0 Then
-            ReDim Preserve sdoData(startOffset + dataLen)
+        If LengthOfCANType(valType) = 0 And dataLen > 0 Then
+            ReDim Preserve sdoData(startOffset + dataLen - 1)
         End If
 
         Return ByteArrayToData(sdoData, valType, startOffset, swapBytes)

@@ -157,6 +157,18 @@ Public Class CodeCallTests
         Assert.True(QdCan.Instance().IsSimulating)
         Assert.Equal(3, QdCan.Instance().numberOfAttempts)
         Assert.Throws(Of IndexOutOfRangeException)(Function() instrument.ReadSDO_U8(40, &H2000, 1))
+
+        Dim domain As Byte() = Text.Encoding.UTF8.GetBytes("xxname")
+        Assert.Equal("name", QdCan.Instance().GetValueFromDomain(domain, 2, TCanType.STR))
+        Assert.Equal("na", QdCan.Instance().GetValueFromDomain(domain, 2, TCanType.STR, 2))
+        Dim bigEndian As Byte() = {0, 0, 1, 0}
+        Assert.Equal(256, QdCan.Instance().GetValueFromDomain(bigEndian, 0, TCanType.S32, 0, True))
+        Assert.Equal(New Byte() {0, 0, 1, 0}, bigEndian)
+        ' The board's driver is not here: a value that converts reaches it and fails there.
+        Dim board As New QdCan
+        Assert.Throws(Of DllNotFoundException)(Sub() board.WriteSDO(3, &H2000, 1, UInteger.MaxValue, TCanType.U32))
+        Assert.Throws(Of DllNotFoundException)(Sub() board.WriteSDO(3, &H2000, 1, Long.MinValue, TCanType.S64))
+        Assert.Throws(Of DllNotFoundException)(Sub() board.WriteSDO(3, &H2000, 1, ULong.MaxValue, TCanType.U64))
     End Sub
 
 End Class
