@@ -331,8 +331,8 @@ Public MustInherit Class QDInstrumentBase
 		' Delay is in seconds and runs whether the condition was met or the timeout fired; 2.5
 		' gives 2500 ms. A call with all flags False still takes about 2 s plus Delay.
 		Threading.Thread.Sleep(CType(Delay * 1000, Integer))
-		' Returns 0 whether the condition was reached or the timeout fired.
-		Return 0
+		' Returns 0 when the condition was reached and 1 when the timeout fired first.
+		Return If(TimeoutReached, 1, 0)
 	End Function
 
 

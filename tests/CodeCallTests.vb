@@ -129,7 +129,7 @@ Public Class CodeCallTests
     Public Sub WaitForEndsAtTheTimeoutWhenTheConditionNeverHolds()
         Dim instrument As New StatusPPMS With {.Temperature = TemperatureStatus.Chasing}
         Dim watch As Stopwatch = Stopwatch.StartNew()
-        Assert.Equal(0, instrument.WaitFor(True, False, False, False, 0, 4))
+        Assert.Equal(1, instrument.WaitFor(True, False, False, False, 0, 4))
         Assert.InRange(watch.Elapsed.TotalSeconds, 4.0, 6.0)
     End Sub
 
