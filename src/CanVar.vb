@@ -161,7 +161,7 @@ Friend Class CanVarReader
         Dim sw As New System.Diagnostics.Stopwatch()
         If CanCache.Contains(SDOName) Then
             Dim pCanVar As CanVar = CanList.NamedItem(SDOName)
-            If pCanVar.Attr <> TCanAttr.WO AndAlso ((NodeIDToMatch = 0) Or NodeIDToMatch = pCanVar.NodeID) Then
+            If pCanVar IsNot Nothing AndAlso pCanVar.Attr <> TCanAttr.WO AndAlso ((NodeIDToMatch = 0) Or NodeIDToMatch = pCanVar.NodeID) Then
                 ' If CanValue throws, the assignment does not happen and the previous cached
                 ' value stays.
                 CanCache(SDOName) = pCanVar.CanValue

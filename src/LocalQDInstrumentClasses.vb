@@ -490,7 +490,7 @@ Public Module LocalQDInstrumentClasses
             ' An index of 31 or more makes CInt throw OverflowException before any COM call is
             ' made.
             Dim func() As Object = {CInt(System.Math.Pow(2, intChannel)), strBuffer_ws, intFast, intModule, 0}
-            Dim modif As New System.Reflection.ParameterModifier(4)
+            Dim modif As New System.Reflection.ParameterModifier(5)
             modif(1) = True ' byref
             Dim ret As Integer = CInt(MultiVu.GetType.InvokeMember("GetPpmsData", BindingFlags.InvokeMethod, Nothing, (MultiVu), func, {modif}, Nothing, Nothing))
 
