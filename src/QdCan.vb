@@ -97,7 +97,7 @@ Friend Class QdCan
 
     Public ReadOnly Property Version() As Long
         Get
-            Return CLng(Split("$Rev: 28897 $", ": ")(1))
+            Return CLng(Split("$Rev: 28897 $", " ")(1))
         End Get
     End Property
 
@@ -288,7 +288,7 @@ Friend Class QdCan
         Try
             Select Case dataType
                 Case TCanType.S8
-                    Return CSByte(sdoData(0))
+                    Return Convert.ToSByte(sdoData(0).ToString("X"), 16)
 
                 Case TCanType.U8
                     Return sdoData(0)

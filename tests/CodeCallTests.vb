@@ -164,6 +164,8 @@ Public Class CodeCallTests
         Dim bigEndian As Byte() = {0, 0, 1, 0}
         Assert.Equal(256, QdCan.Instance().GetValueFromDomain(bigEndian, 0, TCanType.S32, 0, True))
         Assert.Equal(New Byte() {0, 0, 1, 0}, bigEndian)
+        Assert.Equal(CSByte(-1), QdCan.Instance().GetValueFromDomain(New Byte() {&HFF}, 0, TCanType.S8))
+        Assert.Equal(28897L, QdCan.Instance().Version)
         ' The board's driver is not here: a value that converts reaches it and fails there.
         Dim board As New QdCan
         Assert.Throws(Of DllNotFoundException)(Sub() board.WriteSDO(3, &H2000, 1, UInteger.MaxValue, TCanType.U32))
