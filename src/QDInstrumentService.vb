@@ -2,10 +2,9 @@ Imports PelroZo.QDInstrumentServer.QDInstrumentBase
 Imports System.ServiceModel
 Imports PelroZo.QDInstrumentServer.LocalQDInstrumentClasses
 Imports System.ServiceModel.Channels
-Imports PelroZo.QDInstrumentServer.Automation
 
 ''' <summary>
-''' Wraps the QDInstrument class as a CDL service
+''' Wraps the QDInstrument class as a WCF service
 ''' </summary>
 <ServiceBehavior(InstanceContextMode:=InstanceContextMode.Single)> _
 Friend Class QDInstrumentService : Implements IRemoteQDInstrument
@@ -70,9 +69,7 @@ Friend Class QDInstrumentService : Implements IRemoteQDInstrument
 
     Public Sub New()
 
-        ' Must equal readInterval in seconds; changing only one of them skews the reported
-        ' rate.
-        commandCountTimer.Interval = 2000 'ms
+        commandCountTimer.Interval = readInterval * 1000 'ms
         commandCountTimer.Enabled = True
 
     End Sub
