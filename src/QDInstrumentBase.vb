@@ -695,8 +695,7 @@ Public MustInherit Class QDInstrumentBase
 
     'Added to coordinate access to cryostat control for PPMS server
     Public Overridable Function GetCryostat(ByRef Status As Integer) As Integer
-        ' CType(False, Integer) is 0 in VB, so the status reads 0 alongside error code 1.
-        Status = CType(False, Integer)
+        Status = 0
         Return 1
     End Function
 
@@ -721,18 +720,18 @@ Public MustInherit Class QDInstrumentBase
     Public Overridable Function GetFieldCartesian(ByRef fieldX As Double, ByRef fieldY As Double, ByRef fieldZ As Double, ByRef Status As FieldStatus) As Integer
         ' Zero components and MagnetUnknown accompany error 1, so the outputs are defined even
         ' when the call is unsupported.
-        fieldX = CType(0.0, Double)
-        fieldY = CType(0.0, Double)
-        fieldZ = CType(0.0, Double)
+        fieldX = 0.0
+        fieldY = 0.0
+        fieldZ = 0.0
         Status = FieldStatus.MagnetUnknown
         Return 1
     End Function
 
     'Added to coordinate access to spherical field control for PPMS server
     Public Overridable Function GetFieldSpherical(ByRef fieldMag As Double, ByRef theta As Double, ByRef phi As Double, ByRef Status As FieldStatus) As Integer
-        fieldMag = CType(0.0, Double)
-        theta = CType(0.0, Double)
-        phi = CType(0.0, Double)
+        fieldMag = 0.0
+        theta = 0.0
+        phi = 0.0
         Status = FieldStatus.MagnetUnknown
         Return 1
     End Function
