@@ -158,7 +158,6 @@ Friend Class CanVarReader
     End Sub
     'If NodeIDToMatch = 0 then any node can match.
     Public Function ReadIntoCache(ByVal SDOName As String, Optional ByVal NodeIDToMatch As Integer = 0) As Boolean
-        Dim sw As New System.Diagnostics.Stopwatch()
         If CanCache.Contains(SDOName) Then
             Dim pCanVar As CanVar = CanList.NamedItem(SDOName)
             If pCanVar IsNot Nothing AndAlso pCanVar.Attr <> TCanAttr.WO AndAlso ((NodeIDToMatch = 0) Or NodeIDToMatch = pCanVar.NodeID) Then

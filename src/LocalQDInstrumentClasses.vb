@@ -37,8 +37,7 @@ Public Module LocalQDInstrumentClasses
         End Function
 
         Private Shared Sub CreateInstance(ByVal InstrumentType As QDInstrumentBase.QDInstrumentType)
-            Dim instType As QDInstrumentBase.QDInstrumentType = InstrumentType
-            Select Case instType
+            Select Case InstrumentType
                 Case QDInstrumentBase.QDInstrumentType.PPMS
                     ThisInstance = New PPMS
                 Case QDInstrumentBase.QDInstrumentType.DynaCool
