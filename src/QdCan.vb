@@ -59,7 +59,7 @@ Friend Class QdCan
             If retVal = 0 Then
                 ' The result of QD_InitInterface is ignored, so success depends only on
                 ' QD_InitBoard.
-                CANCOMM.QD_InitInterface(BrdHandle, 0, 0)
+                CANCOMM.QD_InitInterface(BrdHandle, CANCOMM.COP_k_BAUD_CIA, CANCOMM.COP_k_1000_KB)
                 Return True
             End If
 
@@ -452,8 +452,6 @@ Friend Class QdCan
             ' attempted.
             AddNode(nodeID)
 
-            Dim v As Object = New VariantWrapper(data)
-
             ' The loop is ended early by setting i to numAttempts, which makes Next step past
             ' the bound. On success this exits without throwing. On a non-retryable error it
             ' makes the throw below fire on this pass. If numAttempts is below 1, no transfer
@@ -467,7 +465,7 @@ Friend Class QdCan
                 iRes = CANCOMM.QD_WriteSDO( _
                                             BrdHandle, _
                                             nodeID, _
-                                            1, _
+                                            CC_SDO_Num, _
                                             sdIndex, _
                                             sdSubIndex, _
                                             numOfBytes, _
@@ -556,7 +554,7 @@ Friend Class QdCan
             iRes = CANCOMM.QD_ReadSDO( _
                                         BrdHandle, _
                                         CType(nodeID, Byte), _
-                                        1, _
+                                        CC_SDO_Num, _
                                         CType(sdIndex, UInt16), _
                                         CType(sdSubIndex, UInt16), _
                                         shPassBytes, _
