@@ -163,8 +163,7 @@ Friend Class MainFrm
     Private Sub RemoveClient(ByVal ipAddress As String, ByRef remoteMachine As IRemoteQDInstrumentCallback, ByVal connectTime As String)
         For Each dr As Data.DataRow In clients.Rows
             Try
-                If remoteMachine IsNot dr(ID_COLUMN) Then
-                Else
+                If remoteMachine Is dr(ID_COLUMN) Then
                     dr.Delete()
                     Exit For
                 End If
