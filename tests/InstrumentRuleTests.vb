@@ -40,7 +40,7 @@ Friend Class StatusPPMS
     End Function
 End Class
 
-''' <summary>The rules that the service jobs rest on, through the instrument classes.</summary>
+''' <summary>The rules that the service operations rest on, through the instrument classes.</summary>
 Public Class InstrumentRuleTests
 
     <Fact>

@@ -9,7 +9,7 @@ Friend Class Callback
 End Class
 
 ''' <summary>
-''' Each job through a WCF client of the running window's service, against the MultiVu stand-in.
+''' Each service operation through a WCF client of the running window's service, against the MultiVu stand-in.
 ''' </summary>
 Public Class ServiceTests
     Implements IClassFixture(Of WindowFixture)
