@@ -128,11 +128,11 @@ Friend Class MainFrm
     End Sub
 
     Public Sub HandleCommandReceived(ByVal e As Object, ByVal args As QDInstrumentService.MessageEventArgs) Handles service.CommandReceived
-        tbCmd.Text = args.MessageString
+        Invoke(New MethodInvoker(Sub() tbCmd.Text = args.MessageString))
     End Sub
 
     Public Sub HandleMultiVuConnected(ByVal e As Object, ByVal args As QDInstrumentService.MessageEventArgs) Handles service.MultiVuConnected
-        tbMultiVUDesc.Text = args.MessageString
+        Invoke(New MethodInvoker(Sub() tbMultiVUDesc.Text = args.MessageString))
     End Sub
 
     Public Sub HandleCommandCountReady(ByVal e As Object, ByVal args As QDInstrumentService.MessageEventArgs) Handles service.CommandCountReady
