@@ -20,12 +20,28 @@ Public Class ServiceTests
         Ui = fixture
     End Sub
 
+    ''' <summary>
+    ''' Opens a client and sets its type. Now and then Mono's net.tcp listener leaves a new
+    ''' connection unanswered, where Mono's client waits with no timeout, or closes it during the
+    ''' handshake; such an open is given up after 10 s, or on that ProtocolException, and made again.
+    ''' </summary>
     Private Function Connect(ByVal type As QDInstrumentType) As IRemoteQDInstrument
-        Dim factory As New DuplexChannelFactory(Of IRemoteQDInstrument)(New InstanceContext(New Callback), New NetTcpBinding(SecurityMode.None),
-            "net.tcp://localhost:" & Ui.Form.PortNumber & "/QDInstrumentServer/Service/QDInstrumentService")
-        Dim client As IRemoteQDInstrument = factory.CreateChannel()
-        Assert.Equal(0, client.SetMultiVuType(type))
-        Return client
+        For attempt As Integer = 1 To 3
+            Dim factory As New DuplexChannelFactory(Of IRemoteQDInstrument)(New InstanceContext(New Callback), New NetTcpBinding(SecurityMode.None),
+                "net.tcp://localhost:" & Ui.Form.PortNumber & "/QDInstrumentServer/Service/QDInstrumentService")
+            Dim client As IRemoteQDInstrument = factory.CreateChannel()
+            Dim opening As IAsyncResult = CType(client, ICommunicationObject).BeginOpen(Nothing, Nothing)
+            If opening.AsyncWaitHandle.WaitOne(10000) Then
+                Try
+                    CType(client, ICommunicationObject).EndOpen(opening)
+                    Assert.Equal(0, client.SetMultiVuType(type))
+                    Return client
+                Catch ex As ProtocolException When attempt < 3
+                End Try
+            End If
+            Abort(client)
+        Next
+        Throw New TimeoutException("the service did not answer")
     End Function
 
     Private Shared Sub Abort(ByVal client As IRemoteQDInstrument)
